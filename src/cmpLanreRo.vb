@@ -60,10 +60,10 @@ Module cmpLanreRo
             Call ResetForNext()
 
             Call WriteToLog("-- File: " & strFileName)
-            ' GetFiles returns full paths, so the last backslash separates the bare file name used
-            ' in HISTORY.
+            ' GetFiles returns full paths, so the last separator of this platform ("\" on Windows)
+            ' separates the bare file name used in HISTORY.
             For lngInPosFN = Len(strFileName) To 1 Step -1
-                If Mid(strFileName, lngInPosFN, 1) = "\" Then
+                If Mid(strFileName, lngInPosFN, 1) = Path.DirectorySeparatorChar Then
                     stgHFN = Mid(strFileName, lngInPosFN + 1, Len(strFileName) - lngInPosFN)
                     Exit For
                 End If
