@@ -202,7 +202,10 @@ Module cmpLanreRo
                 If lngNOTIFYCOUNT > 0 And bogGOODTOGO = False Then
                     Call WriteToLog("-- All necessary elements to send an email are not present in: " & stgHFN)
                     Call WriteToLog("-- The file is invalid.  It will be moved to HISTORY and renamed indicating invalid")
-                    File.Move(strFileName, stgHISTORYPATH & "\INVALID-" & stgHFN)
+                    ' The prefix goes into stgHFN, so the error handler replaces an older INVALID file
+                    ' of the same name, not a sent one.
+                    stgHFN = "INVALID-" & stgHFN
+                    File.Move(strFileName, stgHISTORYPATH & "\" & stgHFN)
                     Call WriteToLog("==================================================")
                 End If
 
