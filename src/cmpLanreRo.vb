@@ -78,10 +78,14 @@ Module cmpLanreRo
 
                 InputFileLine = LineInput(42)
 
-                ' A leading marker equal to this literal is cut off each line, so a tag on the
-                ' first line still matches.
+                ' A leading UTF-8 byte-order mark is cut off each line, so a tag on the first line
+                ' still matches: the literal is the mark as Windows-1252 decodes it, ChrW(&HFEFF) as
+                ' UTF-8 does (the reader under Mono, whatever LANG says).
                 If Left(InputFileLine, Len("ï»¿")) = "ï»¿" Then
                     InputFileLine = Right(InputFileLine, Len(InputFileLine) - Len("ï»¿"))
+                End If
+                If Left(InputFileLine, 1) = ChrW(&HFEFF) Then
+                    InputFileLine = Mid(InputFileLine, 2)
                 End If
 
                 InputFileLine = Trim(InputFileLine)
