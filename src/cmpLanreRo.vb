@@ -74,7 +74,7 @@ Module cmpLanreRo
 
             ' File number 42 is also closed by the error handler, so both must stay the same.
             FileOpen(42, strFileName, OpenMode.Input, OpenAccess.Read, OpenShare.Shared)
-            Do
+            Do Until EOF(42)
 
                 InputFileLine = LineInput(42)
 
@@ -145,7 +145,7 @@ Module cmpLanreRo
                     End If
                 End If
 
-            Loop Until EOF(42)
+            Loop
 
             FileClose(42)
 

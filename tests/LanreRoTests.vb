@@ -102,12 +102,15 @@ Public Class LanreRoTests
     Sub Job4_InvalidFileIsFiledAsInvalidAndOneWithoutNotifyStays()
         Write("c.cmpmx", Complete(port, "   ", "carol@example.com"))
         Write("d.cmpmx", "##SUBJECT: no one to tell" & vbLf & "body" & vbLf)
+        Write("e.cmpmx", "")
         Dim log = Run()
         Assert.Empty(received)
         Assert.True(Exists("LanreRo-HISTORY", "INVALID-c.cmpmx"))
         Assert.False(Exists("c.cmpmx"))
         Assert.True(Exists("d.cmpmx"))
+        Assert.True(Exists("e.cmpmx"))
         Assert.DoesNotContain("== Messages Found", log)
+        Assert.DoesNotContain("FATAL", log)
     End Sub
 
     <Fact>
@@ -186,8 +189,9 @@ Public Class LanreRoTests
     End Sub
 
     <Fact>
-    Sub Job10_EmptyFileIsFatalAndStays()
-        Write("e.cmpmx", "")
+    Sub Job10_UnreadableFileIsFatalAndStays()
+        ' A link whose target is gone is listed but can't be opened.
+        File.CreateSymbolicLink(Path.Combine(folder, "e.cmpmx"), "gone.txt")
         Dim log = Run()
         Assert.Matches("!! !! Err #\d+ --Desc: \S", log)
         Assert.Contains("!! !! This error is fatal.. This application will now terminate!", log)
