@@ -30,10 +30,8 @@ Module cmpLanreRo
 
         On Error GoTo General
 
-        LogManagement()
-
-        ' Both the sent and the invalid moves target this folder, so it must exist before the
-        ' loop.
+        ' The log rotation and both the sent and the invalid moves target this folder, so it must
+        ' exist before them.
         bogDoesHistoryFolderExist = My.Computer.FileSystem.DirectoryExists(stgHISTORYPATH)
         If bogDoesHistoryFolderExist = False Then
             My.Computer.FileSystem.CreateDirectory(stgHISTORYPATH)
@@ -42,6 +40,8 @@ Module cmpLanreRo
             Call WriteToLog("-- -- app folder: " & My.Application.Info.DirectoryPath)
             Call WriteToLog("==================================================")
         End If
+
+        LogManagement()
 
         'HERE: Get file names of input files
 

@@ -186,6 +186,12 @@ Public Class LanreRoTests
         Assert.Matches("^cmpLanreRo-Log-[0-9]+\.txt$", Path.GetFileName(moved))
         Assert.Equal(5242881, New FileInfo(moved).Length)
         Assert.StartsWith("-- File: ", log.Substring(log.IndexOf(" :: ") + 4))
+
+        ' With the HISTORY folder gone, it is created before the log is moved into it.
+        Directory.Delete(history, True)
+        File.WriteAllText(Path.Combine(folder, "cmpLanreRo.log"), New String("x"c, 5242881))
+        Run()
+        Assert.Single(Directory.GetFiles(history, "cmpLanreRo-Log-*.txt"))
     End Sub
 
     <Fact>
