@@ -303,6 +303,8 @@ Module cmpLanreRo
         End With
 
         smtpClient.Send(msg)
+        msg.Dispose()
+        smtpClient.Dispose()
 
         Exit Sub
 
