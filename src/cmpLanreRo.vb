@@ -319,8 +319,7 @@ EMAILTHISERROR:
     Function IsEmailValid(ByVal emailAddress As String) As Boolean
         Dim pattern As String = "^[a-zA-Z][\w\.-]*[a-zA-Z0-9]@[a-zA-Z0-9][\w\.-]*[a-zA-Z0-9]\.[a-zA-Z][a-zA-Z\.]*[a-zA-Z]$"
 
-        Dim theMatch As Match = Regex.Match(emailAddress, pattern)
-        If theMatch.Success Then
+        If Regex.IsMatch(emailAddress, pattern) Then
             Return True
         Else
             Return False
