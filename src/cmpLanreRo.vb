@@ -331,11 +331,9 @@ EMAILTHISERROR:
 
         Dim stgCMPMXLOG As String = My.Application.Info.DirectoryPath & "\cmpLanreRo.log"
         If My.Computer.FileSystem.FileExists(stgCMPMXLOG) Then
-            Dim objFile As System.IO.FileInfo
-            objFile = My.Computer.FileSystem.GetFileInfo(stgCMPMXLOG)
             ' 5242880 bytes is 5 x 1024 x 1024. The log is only checked once, at startup, so it
             ' can grow past this during a run.
-            If objFile.Length > 5242880 Then
+            If My.Computer.FileSystem.GetFileInfo(stgCMPMXLOG).Length > 5242880 Then
                 File.Move(stgCMPMXLOG, stgHISTORYPATH & "\cmpLanreRo-Log-" & TimeStamp() & ".txt")
             End If
         End If
