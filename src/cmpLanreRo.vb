@@ -5,7 +5,7 @@ Imports System.Text.RegularExpressions
 
 Module cmpLanreRo
     Dim APP_VER = My.Application.Info.Version.ToString
-    Dim APP_NAME = My.Application.Info.ProductName.ToString
+    Dim APP_NAME = My.Application.Info.ProductName
 
     Dim bogDoesHistoryFolderExist As Boolean = False
 
